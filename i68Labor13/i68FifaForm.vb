@@ -254,9 +254,9 @@ Public Class i68FifaForm
     Public Sub CheckFiles(ByVal fileList As List(Of PatchFile), ByVal folder As String)
         isWorkInterrupted = False
         For Each myFile In fileList.ToList()
-            Dim baseFolder = If(String.IsNullOrEmpty(myFile.PackFileName), folder, Path.GetDirectoryName(myFile.PackFileName))
-            If myFile.SourceName.StartsWith(baseFolder & "\") OrElse myFile.SourceName.StartsWith(baseFolder & "/") Then
-                myFile.FileName = myFile.SourceName.Substring(baseFolder.Length + 1)
+            Dim baseFolder = If(String.IsNullOrEmpty(myFile.PackFileName), folder, Path.GetDirectoryName(myFile.PackFileName)).Replace("\", "/").TrimEnd("/"c) & "/"
+            If myFile.SourceName.Replace("\", "/").StartsWith(baseFolder) Then
+                myFile.FileName = myFile.SourceName.Substring(baseFolder.Length)
             Else
                 myFile.FileName = Path.GetFileName(myFile.SourceName)
             End If

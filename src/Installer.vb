@@ -677,7 +677,7 @@ Public Class Installer
                 ' FileInfo still describes the file the user picked, while SourceName below is
                 ' switched to the temp copy.
                 myPatchFile.FileInfo = New FileInfo(file)
-                Dim kExtension = Path.GetExtension(file)
+                Dim kExtension = Path.GetExtension(file).ToLower()
                 If kExtension = ".rar" Then
                     Dim RarFile As New i68Labor13.RARWorker
                     Try
@@ -741,7 +741,7 @@ Public Class Installer
                         Case ".txt", ".nfo", ".doc"
                             ' A patch readme is not installed. It only enables the Patch Info menu
                             ' item, which reads from PatchPath.
-                            If Path.GetFileName(myPatchFile.SourceName).ToLower = "patch" & Path.GetExtension(myPatchFile.SourceName) Then
+                            If Path.GetFileName(myPatchFile.SourceName).ToLower = "patch" & kExtension Then
                                 mnuDxPatch.Enabled = True
                             End If
                         Case ".dbt", ".dbc", ".db"
