@@ -279,8 +279,11 @@ Public Class i68FifaForm
             Exit Sub
         End If
         Dim archives = Enumerable.Range(0, isBHSelected.Length).Select(Function(n) Manager.ArchiveEntries(n)).ToList()
-        Dim installedCount = 0
-        RunOnForm(Sub() bbBar.Maximum = fileList.Count)
+        Dim doneCount = 0
+        RunOnForm(Sub()
+                      bbBar.Maximum = fileList.Count
+                      bbBar.Value = 0
+                  End Sub)
         For Each myFile In fileList
             If isWorkInterrupted Then Exit For
             Dim target = Manager.GamePath & "\" & myFile.FileName
@@ -299,13 +302,13 @@ Public Class i68FifaForm
                     File.AppendAllText(ReferencesFileName, target & Environment.NewLine)
                     namingArchives.ForEach(Sub(n) isBHSelected(n) = True)
                     WriteLogLine(LanguageText("AppWords", "Installed", "Installed") & " " & myFile.FileName)
-                    installedCount += 1
                 Catch ex As Exception
                     WriteLogLine(ex.Message)
                     isWorkInterrupted = True
                 End Try
             End If
-            RunOnForm(Sub() bbBar.Value += 1)
+            doneCount += 1
+            RunOnForm(Sub() bbBar.Value = doneCount)
         Next
         RegenerateIndexes()
         WriteLogLine(LanguageText("AppWords", "ElapsedTime", "Elapsed time:") & " " & (DateTime.Now - StartProcess).ToString())

@@ -52,6 +52,20 @@ Public Module Job
         Return installer
     End Function
 
+    ''' <summary>The Installer's list of patch files.</summary>
+    Public Function PatchFileList(ByVal installer As pelmeVel.Installer) As List(Of i68FifaForm.PatchFile)
+        Return CType(GetType(pelmeVel.Installer).GetField("PatchFileList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(installer), List(Of i68FifaForm.PatchFile))
+    End Function
+
+    ''' <summary>Starts the Installer and loads the files through LOAD and its file dialog.</summary>
+    Public Function LoadPatch(ByVal ParamArray fileNames As String()) As pelmeVel.Installer
+        Dim installer = StartInstaller()
+        Answers.FileNames = fileNames
+        installer.btnLoad.PerformClick()
+        WaitForWork(installer)
+        Return installer
+    End Function
+
     ''' <summary>Keeps the window's messages flowing until the Installer's worker thread ends.</summary>
     Public Sub WaitForWork(ByVal installer As pelmeVel.Installer)
         Dim timeLimit = DateTime.Now.AddSeconds(60)

@@ -1,17 +1,5 @@
 ''' <summary>Jobs 4, 5, 6 and 10: load, clear and preview a patch, and show its info.</summary>
 Public Class LoadTests
-    Shared Function PatchFileList(ByVal installer As pelmeVel.Installer) As List(Of i68FifaForm.PatchFile)
-        Return CType(GetType(pelmeVel.Installer).GetField("PatchFileList", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(installer), List(Of i68FifaForm.PatchFile))
-    End Function
-
-    Shared Function LoadPatch(ByVal ParamArray fileNames As String()) As pelmeVel.Installer
-        Dim installer = StartInstaller()
-        Answers.FileNames = fileNames
-        installer.btnLoad.PerformClick()
-        WaitForWork(installer)
-        Return installer
-    End Function
-
     <Fact>
     Public Sub LoadLooseFilesKeepsThePatchFiles()
         If RanInChild(Me) Then Return
