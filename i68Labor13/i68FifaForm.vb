@@ -53,7 +53,8 @@ Public Class i68FifaForm
     Public Property LanguagesCount As Integer = 1
     Public Property HasIniFile As Boolean
     Public Property HasJobSelector As Boolean
-    Public Shared Property CurrentLanguage As ApplicationLanguages = ApplicationLanguages.English
+    ''' <summary>The language of all the program's windows, the one LanguageReader reads.</summary>
+    Shared applicationLanguage As ApplicationLanguages = ApplicationLanguages.English
     Dim myStatus As FormStatusModes
     Shared ReadOnly logLock As New Object
 
@@ -79,12 +80,21 @@ Public Class i68FifaForm
         Controls.AddRange(New Control() {btnGo, btnExit, btnFlag, btnFifaFS, btnFifaMaster, btnRevMod, cbJobs, lblMain, lblStatus, bbBar})
     End Sub
 
+    Public Property CurrentLanguage As ApplicationLanguages
+        Get
+            Return applicationLanguage
+        End Get
+        Set(ByVal value As ApplicationLanguages)
+            applicationLanguage = value
+        End Set
+    End Property
+
     ''' <summary>
     ''' A new reader of the current language's file, PrgData\Lang[N].ini beside the program.
     ''' </summary>
     Public Shared ReadOnly Property LanguageReader As i68IniFile
         Get
-            Return New i68IniFile(Application.StartupPath & "\PrgData\Lang" & CInt(CurrentLanguage) & ".ini")
+            Return New i68IniFile(Application.StartupPath & "\PrgData\Lang" & CInt(applicationLanguage) & ".ini")
         End Get
     End Property
 

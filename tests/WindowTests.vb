@@ -29,8 +29,8 @@ Public Class WindowTests
         Assert.Equal("CARICA", installer.btnLoad.Text)
         Assert.Equal("Esci", installer.mnuDxExit.Text)
         Assert.Equal("Chiudi il programma.", ToolTipOf(installer, installer.btnExit))
+        installer.CurrentLanguage = ApplicationLanguages.English
         installer.Close()
-        i68FifaForm.CurrentLanguage = ApplicationLanguages.English
         installer = StartInstaller()
         Assert.Equal("CARICA", installer.btnLoad.Text)
         installer.btnFlag.PerformClick()
