@@ -81,6 +81,7 @@ Public Class i68ShowForm
 
     Sub ShowText(ByVal fileText As String)
         txtView.Text = fileText
+        txtView.Select(0, 0)
         txtView.Visible = True
         picView.Visible = False
     End Sub
