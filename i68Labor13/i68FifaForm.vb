@@ -156,13 +156,13 @@ Public Class i68FifaForm
         End If
     End Sub
 
-    ReadOnly Property SettingsFile As i68IniFile
-        Get
-            Dim settings As New i68IniFile(Application.StartupPath & "\Settings.ini")
-            settings.SectionName = "Settings"
-            Return settings
-        End Get
-    End Property
+    ''' <summary>The key of the [Settings] section in Settings.ini beside the program.</summary>
+    Function SettingsKey(ByVal keyName As String) As i68IniFile
+        Dim settings As New i68IniFile(Application.StartupPath & "\Settings.ini")
+        settings.SectionName = "Settings"
+        settings.KeyName = keyName
+        Return settings
+    End Function
 
     ReadOnly Property ReferencesFileName As String
         Get
@@ -180,11 +180,8 @@ Public Class i68FifaForm
 
     Public Overridable Sub InitializeSystem()
         If HasIniFile Then
-            Dim settings = SettingsFile
-            settings.KeyName = "GameFolder"
-            Manager.GamePath = settings.ReadKey()
-            settings.KeyName = "Language"
-            Dim savedLanguage = settings.ReadKey()
+            Manager.GamePath = SettingsKey("GameFolder").ReadKey()
+            Dim savedLanguage = SettingsKey("Language").ReadKey()
             CurrentLanguage = If(savedLanguage = "", DefaultLanguage, CType(CInt(savedLanguage), ApplicationLanguages))
         End If
         cbJobs.Visible = HasJobSelector
@@ -204,11 +201,7 @@ Public Class i68FifaForm
 
     ''' <summary>Saves the current language and shows every text in it.</summary>
     Public Sub UpdateLanguageIO()
-        If HasIniFile Then
-            Dim settings = SettingsFile
-            settings.KeyName = "Language"
-            settings.WriteKey(CStr(CInt(CurrentLanguage)))
-        End If
+        If HasIniFile Then SettingsKey("Language").WriteKey(CStr(CInt(CurrentLanguage)))
         RaiseEvent ApplicationLanguageChanged(Me, EventArgs.Empty)
     End Sub
 
@@ -243,9 +236,7 @@ Public Class i68FifaForm
         Using folderDialog As New FolderBrowserDialog
             If folderDialog.ShowDialog(Me) = DialogResult.OK Then
                 Manager.GamePath = folderDialog.SelectedPath
-                Dim settings = SettingsFile
-                settings.KeyName = "GameFolder"
-                settings.WriteKey(Manager.GamePath)
+                SettingsKey("GameFolder").WriteKey(Manager.GamePath)
             End If
         End Using
     End Sub
