@@ -308,7 +308,7 @@ Public Class Installer
                         Else
                             modid = currentRow("keyvalue")
                         End If
-                        Manager.SetDBValue(CStr(currentRow("dbtable")), CStr(currentRow("keyfield")), CStr(currentRow("keyvalue")), CStr(currentRow("keyfield2")), CStr(currentRow("keyvalue2")), CStr(currentRow("moddingfield")), CStr(currentRow("value")))
+                        Manager.SetDBValue(CStr(currentRow("dbtable")), CStr(currentRow("keyfield")), CStr(currentRow("keyvalue")), currentRow("keyfield2").ToString(), currentRow("keyvalue2").ToString(), CStr(currentRow("moddingfield")), CStr(currentRow("value")))
                         ' The table header is logged only when dbtable differs from the previous
                         ' row's, so rows should be grouped by table.
                         If myPreviousTable <> currentRow("dbtable") Then
@@ -426,7 +426,7 @@ Public Class Installer
         Else
             Me.MainLabelText = KO_String
             Me.WriteLogLine(KO_String)
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End If
         trdWork.Abort()
     End Sub
@@ -466,7 +466,7 @@ Public Class Installer
             PatchFileList.Clear()
             Me.CurrentStatus = i68FifaForm.FormStatusModes.Ready
             Me.MainLabelText = KO_String
-            System.Diagnostics.Debugger.Break()
+            If System.Diagnostics.Debugger.IsAttached Then System.Diagnostics.Debugger.Break()
         End If
         trdWork.Abort()
     End Sub
