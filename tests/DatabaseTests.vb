@@ -1,4 +1,4 @@
-''' <summary>Job 14: the DB command file PatchData\Patch.dbc applied to the game database stand-in.</summary>
+''' <summary>The DB command file PatchData\Patch.dbc applied to the game database stand-in.</summary>
 Public Class DatabaseTests
     Shared Function Player(ByVal game As String, ByVal playerId As String) As DataRow
         Dim database As New DataSet

@@ -1,4 +1,4 @@
-''' <summary>Jobs 7 (the options' effect), 8 and 9: install a patch into a copy of the game stand-in and uninstall it.</summary>
+''' <summary>Install a patch into a copy of the game stand-in as the options allow, and uninstall it.</summary>
 Public Class InstallTests
     Const Kit = "/data/sceneassets/kit/kit_1_0_0.rx3"
     Const NewKit = "/data/sceneassets/kit/kit_99_0_0.rx3"

@@ -1,4 +1,4 @@
-''' <summary>Jobs 4, 5, 6 and 10: load, clear and preview a patch, and show its info.</summary>
+''' <summary>Load, clear and preview a patch, and show its info.</summary>
 Public Class LoadTests
     <Fact>
     Public Sub LoadLooseFilesKeepsThePatchFiles()

@@ -1,4 +1,4 @@
-''' <summary>Jobs 1, 2, 3, 7, 11, 12 and 13: the window, its languages, settings, options and menus.</summary>
+''' <summary>The window, its languages, settings, options and menus.</summary>
 Public Class WindowTests
     Shared Function ToolTipOf(ByVal installer As pelmeVel.Installer, ByVal target As Control) As String
         Dim tips = CType(GetType(pelmeVel.Installer).GetField("Tipper", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(installer), ToolTip)

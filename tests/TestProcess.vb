@@ -6,8 +6,8 @@
 ''' The test host calls RanInChild, which starts "mono pelmeVel.Tests.exe Class Test"; Main then
 ''' runs the test body there on a clean folder, and its failure fails the test.
 ''' </summary>
-Public Module Job
-    ReadOnly OutputFolder As String = Path.GetDirectoryName(New Uri(GetType(Job).Assembly.CodeBase).LocalPath)
+Public Module TestProcess
+    ReadOnly OutputFolder As String = Path.GetDirectoryName(New Uri(GetType(TestProcess).Assembly.CodeBase).LocalPath)
 
     Public Function RanInChild(ByVal test As Object, <Runtime.CompilerServices.CallerMemberName> Optional ByVal testName As String = "") As Boolean
         If Path.GetFileName(Application.ExecutablePath) = "pelmeVel.Tests.exe" Then Return False
@@ -104,7 +104,7 @@ Public Module Job
 End Module
 
 ''' <summary>
-''' Answers the windows that a job opens, as a user would: a message box is read and closed; the
+''' Answers the windows that a test opens, as a user would: a message box is read and closed; the
 ''' file dialog gets FileNames typed in and is opened; the folder dialog gets Folder selected and
 ''' is confirmed.
 ''' </summary>
