@@ -1,5 +1,4 @@
 Imports System.Threading
-Imports System.Runtime
 Imports System.IO
 Imports i68Labor13
 
@@ -140,9 +139,7 @@ Public Class Installer
         fdbOpen.FilterIndex = 0
         ' Multiselect is on because CaricaFiles reads every entry of FileNames.
         fdbOpen.Multiselect = True
-        Dim result As Integer
-        result = fdbOpen.ShowDialog
-        If result = Windows.Forms.DialogResult.OK Then
+        If fdbOpen.ShowDialog = Windows.Forms.DialogResult.OK Then
             Me.CurrentStatus = i68FifaForm.FormStatusModes.WorkInProgress
             trdWork = New Thread(AddressOf Me.CaricaFiles)
             trdWork.IsBackground = False
@@ -227,13 +224,8 @@ Public Class Installer
     End Sub
     ' Our methods
     Sub AvviaOperazioniDBDeprecated()
-        Dim OK_String As String
-        Dim KO_String As String
-        Dim ER_String As String
-        Dim EX_String As String
         Dim EXECUTING_String As String
         Dim READING_String As String
-        Dim READY_String As String
         Dim LANG_TABLE As String
         Dim LANG_CLONING_FIELD As String
         Dim LANG_CHANGING_FIELD As String
